@@ -1,0 +1,84 @@
+Public Class TestForm
+    Private MCRM As CRM
+    Private Sub TestForm_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        ' Every button calls through MCRM, which is only set here on Load.
+        MCRM = New MSCRM4
+    End Sub
+
+    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
+        Dim strURL As String
+        If txtUser.Text.Length = 0 Then
+            ' Login takes one pipe-separated string with five fields, URL|Org||User|Pass, and the
+            ' third is always empty. With no user name, the user and password fields are sent
+            ' empty too.
+            strURL = MCRM.Login(txtURL.Text & "|" & txtOrg.Text & "|||")
+        Else
+            strURL = MCRM.Login(txtURL.Text & "|" & txtOrg.Text & "||" & txtUser.Text & "|" & txtPass.Text)
+        End If
+        MsgBox(strURL, MsgBoxStyle.OkCancel, "CRM Response")
+    End Sub
+
+    Private Sub btnList_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnList.Click
+        Save.ShowDialog()
+        Dim File As String = Save.FileName
+        MsgBox(MCRM.ListEntities(File))
+    End Sub
+
+    Private Sub btnDescribe_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnDescribe.Click
+        Save.ShowDialog()
+        Dim File As String = Save.FileName
+        MsgBox(MCRM.DescribeEntity(txtEntityName.Text, File))
+    End Sub
+
+    Private Sub btnCreate_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnCreate.Click
+        Open.ShowDialog()
+        Dim File As String = Open.FileName
+        MsgBox(MCRM.Create(txtEntityName.Text, File))
+    End Sub
+
+    Private Sub btnUpdate_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnUpdate.Click
+        Open.ShowDialog()
+        Dim File As String = Open.FileName
+        MsgBox(MCRM.Update(txtEntityName.Text, txtEntityID.Text, File))
+    End Sub
+
+    Private Sub btnQuerySingle_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnQuerySingle.Click
+        Open.ShowDialog()
+        Dim strFile As String = Open.FileName
+        ' The field list starts with the entity name plus "id", so "contact" gives
+        ' "contactid,firstname,emailaddress1,fullname". The result replaces the ID box, which
+        ' Update, Attach and Retrieve then read.
+        txtEntityID.Text = MCRM.QuerySingle(txtEntityName.Text, txtEntityName.Text & "id" & ",firstname,emailaddress1,fullname", False, strFile)
+    End Sub
+
+    Private Sub btnQueryMultiple_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnQueryMultiple.Click
+        Open.ShowDialog()
+        If Open.FileName.Length = 0 Then
+            Exit Sub
+        End If
+        Save.ShowDialog()
+        If Save.FileName.Length = 0 Then
+            Exit Sub
+        End If
+        MsgBox(MCRM.QueryMultiple(txtEntityName.Text, "firstname,lastname,emailaddress1", False, 25, Open.FileName, Save.FileName))
+    End Sub
+
+    Private Sub btnAttach_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnAttach.Click
+        Open.ShowDialog()
+        If Open.FileName.Length = 0 Then
+            Exit Sub
+        End If
+
+        ' The attachment is named by the file name alone, so "C:\docs\a.pdf" is sent as "a.pdf".
+        MsgBox(MCRM.Attach(txtEntityName.Text, txtEntityID.Text, IO.Path.GetFileName(Open.FileName), Open.FileName))
+    End Sub
+
+    Private Sub btnRetrieve_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnRetrieve.Click
+        Save.ShowDialog()
+        If Save.FileName.Length = 0 Then
+            Exit Sub
+        End If
+        ' Every "OK:" in the ID box is removed before the ID is passed on.
+        MsgBox(MCRM.Retrieve(txtEntityName.Text, Replace(txtEntityID.Text, "OK:", ""), Save.FileName))
+    End Sub
+End Class
