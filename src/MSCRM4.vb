@@ -560,7 +560,7 @@ Public Class MSCRM4
                 ' If Columns was not specified
                 If Columns = "" Then
                     '  Default ID
-                    S.WriteLine(TypeToString(entity.Properties("Id")))
+                    S.WriteLine(TypeToString(entity.Properties(EntityType + "id")))
                 Else
                     IsFirst = True
                     For Each ColumnName In CFile
@@ -656,7 +656,7 @@ Public Class MSCRM4
                 ' all on one line.
                 Return "OK:" + R
             Else
-                Return "OK:" + TypeToString(entity.Properties("Id"))
+                Return "OK:" + TypeToString(entity.Properties(EntityType + "id"))
             End If
         Catch ex As System.Web.Services.Protocols.SoapException
             ' For SOAP faults the server's detail text comes before the exception text.
@@ -1085,7 +1085,7 @@ Public Class MSCRM4
 
 
     '  And the Metadata services
-    Private Function GetMetadataService(ByVal Username As String, ByVal Password As String, ByVal URL As String, ByVal Organization As String, ByVal Domain As String, ByVal Impersonate As String) As Microsoft.Crm.SdkTypeProxy.Metadata.MetadataService
+    Private Function GetMetadataService(ByVal Username As String, ByVal Password As String, ByVal URL As String, ByVal Organization As String, ByVal Domain As String, ByVal Impersonate As String) As Global.Microsoft.Crm.SdkTypeProxy.Metadata.MetadataService
         ' An empty username takes the default-credentials path. On any failure, or when no
         ' organization matches, the result is Nothing.
         If Username = "" Then
@@ -1117,7 +1117,7 @@ Public Class MSCRM4
                     RealToken.OrganizationName = tickecRequest.OrganizationName
                     RealToken.CrmTicket = ticketResponse.CrmTicket
 
-                    Dim RealMeta As New Microsoft.Crm.SdkTypeProxy.Metadata.MetadataService()
+                    Dim RealMeta As New Global.Microsoft.Crm.SdkTypeProxy.Metadata.MetadataService()
                     RealMeta.CrmAuthenticationTokenValue = RealToken
                     RealMeta.Url = orgDetail.CrmMetadataServiceUrl
                     Return RealMeta
@@ -1132,11 +1132,11 @@ Public Class MSCRM4
     End Function
 
     ' Direct Fetch of metadata
-    Private Function GetMetadataService(ByVal crmServerUrl As String, ByVal organizationName As String) As Microsoft.Crm.SdkTypeProxy.Metadata.MetadataService
+    Private Function GetMetadataService(ByVal crmServerUrl As String, ByVal organizationName As String) As Global.Microsoft.Crm.SdkTypeProxy.Metadata.MetadataService
         Dim token As New CrmAuthenticationToken()
         token.OrganizationName = organizationName
 
-        Dim service As New Microsoft.Crm.SdkTypeProxy.Metadata.MetadataService()
+        Dim service As New Global.Microsoft.Crm.SdkTypeProxy.Metadata.MetadataService()
 
         If crmServerUrl IsNot Nothing AndAlso crmServerUrl.Length > 0 Then
             ' Get the service URL using the CRMServer parameter. 
