@@ -34,8 +34,8 @@ Namespace Microsoft.Crm.Sdk
             End Get
             Set(ByVal Value As Object)
                 If TypeOf Value Is String Then Value = New StringProperty(Name, Value)
-                Dim I As Integer = IndexOf(Me.FirstOrDefault(Function(X) X IsNot Nothing AndAlso X.Name = Name))
-                If I < 0 Then Add(Value) Else Me(I) = Value
+                Dim Found As [Property] = Me.FirstOrDefault(Function(X) X IsNot Nothing AndAlso X.Name = Name)
+                If Found Is Nothing Then Add(Value) Else Me(IndexOf(Found)) = Value
             End Set
         End Property
 
