@@ -91,7 +91,6 @@ Namespace Microsoft.Crm.Sdk.Query
             Dim A As String = V.ToString(), B As String = CStr(Value)
             Dim X, Y As Decimal
             Dim Order As Integer = If(Decimal.TryParse(A, X) AndAlso Decimal.TryParse(B, Y), X.CompareTo(Y), String.Compare(A, B, StringComparison.OrdinalIgnoreCase))
-            Dim Pattern As String = "^" & Regex.Escape(B).Replace("%", ".*") & "$"
             Select Case [Operator]
                 Case ConditionOperator.NotEqual
                     Return Order <> 0
@@ -99,10 +98,9 @@ Namespace Microsoft.Crm.Sdk.Query
                     Return Order > 0
                 Case ConditionOperator.LessThan
                     Return Order < 0
-                Case ConditionOperator.Like
-                    Return Regex.IsMatch(A, Pattern, RegexOptions.IgnoreCase Or RegexOptions.Singleline)
-                Case ConditionOperator.NotLike
-                    Return Not Regex.IsMatch(A, Pattern, RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+                Case ConditionOperator.Like, ConditionOperator.NotLike
+                    ' % stands for any run of characters.
+                    Return Regex.IsMatch(A, "^" & Regex.Escape(B).Replace("%", ".*") & "$", RegexOptions.IgnoreCase Or RegexOptions.Singleline) = ([Operator] = ConditionOperator.Like)
                 Case ConditionOperator.NotNull
                     Return True
                 Case Else
