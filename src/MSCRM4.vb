@@ -796,6 +796,12 @@ Public Class MSCRM4
             StringOut = CStr(ot.Value.Value.ToString())
         ElseIf TypeOf pr Is String Then
             StringOut = CStr(pr)
+        ElseIf TypeOf pr Is CrmNumber Then
+            Dim np As CrmNumber = CType(pr, CrmNumber)
+            StringOut = np.Value.ToString()
+        ElseIf TypeOf pr Is CrmBoolean Then
+            Dim bp As CrmBoolean = CType(pr, CrmBoolean)
+            StringOut = bp.Value.ToString()
         ElseIf TypeOf pr Is Picklist Then
             Dim pk As Picklist = CType(pr, Picklist)
             StringOut = pk.Value.ToString()

@@ -55,6 +55,7 @@ Public Class Rules
         Dim F As String = Out()
         Assert.Equal("OK", MCRM.Retrieve("contact", ID, F))
         Assert.Equal({"lastname|Smith" & Chr(30) & " Jr|Sr", "numberofchildren|3", "donotemail|True", "gendercode|2", "parentcustomerid|" & Parent, "creditlimit|12.50", "contactid|" & ID}, Lines(F))
+        Assert.Equal("OK:3,True", MCRM.QuerySingle("contact", "numberofchildren,donotemail", False, Param("contactid|Equal|" & ID)))
     End Sub
 
     ' UseOr joins the conditions with Or; Like takes % wildcards; an operator name that isn't
