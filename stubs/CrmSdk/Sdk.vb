@@ -29,18 +29,22 @@ Namespace Microsoft.Crm.Sdk
 
         Default Public Overloads Property Item(ByVal Name As String) As Object
             Get
-                Dim P As [Property] = Me.FirstOrDefault(Function(X) X IsNot Nothing AndAlso X.Name = Name)
+                Dim P As [Property] = Find(Name)
                 Return If(P Is Nothing, Nothing, P.Boxed)
             End Get
             Set(ByVal Value As Object)
                 If TypeOf Value Is String Then Value = New StringProperty(Name, Value)
-                Dim Found As [Property] = Me.FirstOrDefault(Function(X) X IsNot Nothing AndAlso X.Name = Name)
+                Dim Found As [Property] = Find(Name)
                 If Found Is Nothing Then Add(Value) Else Me(IndexOf(Found)) = Value
             End Set
         End Property
 
         Public Overloads Function Contains(ByVal Name As String) As Boolean
-            Return Me.Any(Function(X) X IsNot Nothing AndAlso X.Name = Name)
+            Return Find(Name) IsNot Nothing
+        End Function
+
+        Private Function Find(ByVal Name As String) As [Property]
+            Return Me.FirstOrDefault(Function(X) X IsNot Nothing AndAlso X.Name = Name)
         End Function
     End Class
 
