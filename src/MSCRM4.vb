@@ -58,6 +58,7 @@ Public Class MSCRM4
         ' Add the MiscStatus
         newKey0 = regKey.CreateSubKey("MiscStatus")
         newKey0.SetValue("", "131201")
+        newKey0.Close()
 
         '  Need to get the TLBID of the assembly
         Dim TLBId As Guid
@@ -68,13 +69,16 @@ Public Class MSCRM4
         ' interface definitions.
         TLBId = Marshal.GetTypeLibGuidForAssembly(t.Assembly)
         newKey1.SetValue("", TLBId.ToString("B"))
+        newKey1.Close()
 
         ' Add the Version subkey.
         newKey2 = regKey.CreateSubKey("Version")
         Dim TLBVersion As Version = t.Assembly.GetName().Version()
         Dim CompatibleVersion As String = TLBVersion.ToString()
-        If CompatibleVersion = "0.0" Then CompatibleVersion = "1.0"
+        If CompatibleVersion = "0.0.0.0" Then CompatibleVersion = "1.0"
         newKey2.SetValue("", CompatibleVersion)
+        newKey2.Close()
+        regKey.Close()
 
     End Sub
 
@@ -283,10 +287,14 @@ Public Class MSCRM4
             Domain = S(2)
             Username = S(3)
             Password = S(4)
-            ' An empty Impersonate means no CallerId is set. If no organization name matches, CRM
-            ' and Meta keep their previous values and "OK" is still returned. On the first call
-            ' Status then reports NOT READY.
+            ' An empty Impersonate means no CallerId is set. The services are cleared first, so
+            ' if no organization name matches, none is left set and an error is returned.
+            Me.CRM = Nothing
+            Meta = Nothing
             Call GetCrmServices(Username, Password, URL, Organization, Domain, "")
+            If Me.CRM Is Nothing Then
+                Return "ERROR: Organization " + Organization + " Not Found"
+            End If
             RetStr = "OK"
         Catch ex As Exception
             RetStr = "ERROR: " + ex.ToString
@@ -398,8 +406,11 @@ Public Class MSCRM4
             End If
             Dim PF As New CRM.ParamFile(FromFile)
             ' The whole record is read first, so the update sends back every retrieved column
-            ' alongside the changed ones. Properties are matched by the file key K.
-            Dim dataItem As DynamicEntity = CType(Me.CRM.Retrieve(EntityType, New Guid(ID), New AllColumns), DynamicEntity)
+            ' alongside the changed ones. Properties are matched by the file key K. The plain
+            ' Retrieve gives a typed entity, so the record is asked for as a dynamic one.
+            Dim request As New RetrieveRequest With {.ColumnSet = New AllColumns(), .ReturnDynamicEntities = True,
+                .Target = New TargetRetrieveDynamic With {.EntityId = New Guid(ID), .EntityName = EntityType}}
+            Dim dataItem As DynamicEntity = CType(CType(CRM.Execute(request), RetrieveResponse).BusinessEntity, DynamicEntity)
             For Each K As String In PF.Keys
                 Dim P As CRM.ParamObj = PF.Item(K)
                 ' Existing properties are overwritten and new ones are appended, so a field is
@@ -534,7 +545,7 @@ Public Class MSCRM4
             ' With no Columns, each output line holds only the record's Id. Otherwise the columns
             ' are written in the order given, with no trimming of spaces around the names.
             If Columns.Length = 0 Then
-                Q.ColumnSet = New ColumnSet(CStr(False))
+                Q.ColumnSet = New ColumnSet(New String() {EntityType + "id"})
             Else
                 CFile = Columns.Split(CChar(","))
                 Q.ColumnSet = New ColumnSet(CFile)
@@ -621,7 +632,7 @@ Public Class MSCRM4
             Next
             Q.Criteria = Expression
             If Columns.Length = 0 Then
-                Q.ColumnSet = New ColumnSet(CStr(False))
+                Q.ColumnSet = New ColumnSet(New String() {EntityType + "id"})
             Else
                 CFile = Columns.Split(CChar(","))
                 Q.ColumnSet = New ColumnSet(CFile)
@@ -643,13 +654,14 @@ Public Class MSCRM4
             ' If Columns was specified
             If Columns.Length > 0 Then
                 Dim ColumnName As String
+                Dim IsFirst As Boolean = True
                 For Each ColumnName In CFile
                     If entity.Properties.Contains(ColumnName) Then
                         ST = TypeToString(entity.Properties(ColumnName))
                     Else
                         ST = ""
                     End If
-                    If R.Length > 0 Then ST = "," + ST
+                    If IsFirst Then IsFirst = False Else ST = "," + ST
                     R = R + ST
                 Next
                 ' The result is "OK:" followed by the requested column values joined by commas,
@@ -671,11 +683,11 @@ Public Class MSCRM4
         Dim Co As ConditionOperator
         ' Enum.TryParse without ignoreCase is case-sensitive, so the text must match a
         ' ConditionOperator name exactly. It also accepts a numeric string. Any other text
-        ' silently becomes the member whose value is 0 rather than raising an error.
+        ' raises an error, which the query returns as "ERROR: ...".
         If [Enum].TryParse(Of ConditionOperator)(Op, Co) Then
             Return Co
         Else
-            Return CType(0, ConditionOperator)
+            Throw New ArgumentException("Unknown Operator " + Op)
         End If
     End Function
 
@@ -852,19 +864,22 @@ Public Class MSCRM4
     Private Function StringToProperty(ByVal PropertyName As String, ByVal AttType As String, ByVal Val As String) As [Property]
         Try
             Select Case AttType.ToLower()
-                ' Picklist, status and state values all become a PicklistProperty holding an
-                ' integer. Text that is not an integer gives Nothing instead of a property.
-                Case "picklist", "status", "state"
+                ' Picklist and status values become a PicklistProperty or a StatusProperty
+                ' holding an integer. Text that is not an integer gives Nothing instead of a
+                ' property. A state value is the state's name, such as Active.
+                Case "picklist", "status"
                     Dim P As Integer = 0
                     If Integer.TryParse(Val, P) Then
+                        If AttType.ToLower() = "status" Then Return New StatusProperty(PropertyName, New Status(P))
                         Return (New PicklistProperty(PropertyName, New Picklist(P)))
                     Else
                         Return Nothing
                     End If
+                Case "state"
+                    Return New StateProperty(PropertyName, Val)
                 Case "customer", "lookup", "owner"
                     ' A lookup value is "<entitytype> <guid>" separated by one space. A bare Guid
-                    ' gets an empty entity type. A malformed Guid throws and the Catch returns
-                    ' Nothing.
+                    ' gets an empty entity type. A malformed Guid throws and the Catch reports it.
                     Dim S() As String = Val.Split(CChar(" "))
                     If S.Count = 1 Then
                         Return New LookupProperty(PropertyName, New Lookup("", New Guid(Val)))
@@ -891,7 +906,7 @@ Public Class MSCRM4
                         P = 0
                     End If
                     ' CInt throws OverflowException for values outside the Integer range, and the
-                    ' Catch then returns Nothing.
+                    ' Catch then reports it.
                     Return New CrmNumberProperty(PropertyName, New CrmNumber(CInt(P)))
                 Case "boolean"
                     Dim P As Boolean
@@ -913,12 +928,12 @@ Public Class MSCRM4
                     Return New CrmMoneyProperty(PropertyName, M)
                 Case "datetime"
                     Dim T As DateTime
-                    ' A date that fails to parse becomes the current local time. CStr formats it
-                    ' in the current culture before it is handed to CrmDateTime.
+                    ' A date that fails to parse becomes the current local time. It is handed to
+                    ' CrmDateTime in the sortable form, yyyy-MM-ddTHH:mm:ss, in any culture.
                     If Not DateTime.TryParse(Val, T) Then
                         T = Now
                     End If
-                    Return New CrmDateTimeProperty(PropertyName, New CrmDateTime(CStr(T)))
+                    Return New CrmDateTimeProperty(PropertyName, New CrmDateTime(T.ToString("s")))
                 Case "string", "memo"
                     Return New StringProperty(PropertyName, Val)
                 ' Unrecognised type names give Nothing.
@@ -926,14 +941,15 @@ Public Class MSCRM4
                     Return Nothing
             End Select
         Catch ex As Exception
-            Return Nothing
+            ' A value that fails to convert is an error of the call, named by its field.
+            Throw New ArgumentException("Field " + PropertyName + ": " + ex.Message, ex)
         End Try
     End Function
 
     Private Function MimeType(ByVal Filename As String) As String
         ' This default is returned when the extension has no "Content Type" value under
         ' HKEY_CLASSES_ROOT, or when the lookup throws.
-        Dim MTy As String = "application/octetstream"
+        Dim MTy As String = "application/octet-stream"
         Try
             Dim Extension As String = IO.Path.GetExtension(Filename).ToLower()
             Dim RegVersion As RegistryKey
@@ -943,6 +959,7 @@ Public Class MSCRM4
                 If RegVersion.GetValue("Content Type") IsNot Nothing Then
                     MTy = RegVersion.GetValue("Content Type").ToString()
                 End If
+                RegVersion.Close()
             End If
         Catch ex As Exception
             ' No mime type found or error in lookup

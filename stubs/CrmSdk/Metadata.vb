@@ -121,6 +121,34 @@ Namespace Microsoft.Crm.Sdk.Metadata
             Return E
         End Function
 
+        ' The attribute of that name; one that the entity doesn't hold is a fault.
+        Friend Function Attribute(ByVal EntityName As String, ByVal Name As String) As AttributeMetadata
+            Dim A As AttributeMetadata = Entity(EntityName).Attributes.FirstOrDefault(Function(X) X.LogicalName = Name)
+            If A Is Nothing Then Throw Fault("The entity " & EntityName & " has no attribute " & Name)
+            Return A
+        End Function
+
+        ' The property classes that carry a value of the type; a lookup property also carries
+        ' a customer or an owner.
+        Friend Function Takes(ByVal Type As AttributeType) As Type()
+            Select Case Type
+                Case AttributeType.String, AttributeType.Memo : Return {GetType(StringProperty)}
+                Case AttributeType.Integer : Return {GetType(CrmNumberProperty)}
+                Case AttributeType.Boolean : Return {GetType(CrmBooleanProperty)}
+                Case AttributeType.DateTime : Return {GetType(CrmDateTimeProperty)}
+                Case AttributeType.Money : Return {GetType(CrmMoneyProperty)}
+                Case AttributeType.Decimal : Return {GetType(CrmDecimalProperty)}
+                Case AttributeType.Float : Return {GetType(CrmFloatProperty)}
+                Case AttributeType.Picklist : Return {GetType(PicklistProperty)}
+                Case AttributeType.State : Return {GetType(StateProperty)}
+                Case AttributeType.Status : Return {GetType(StatusProperty)}
+                Case AttributeType.Lookup : Return {GetType(LookupProperty)}
+                Case AttributeType.Customer : Return {GetType(CustomerProperty), GetType(LookupProperty)}
+                Case AttributeType.Owner : Return {GetType(OwnerProperty), GetType(LookupProperty)}
+                Case Else : Return {GetType(KeyProperty)}
+            End Select
+        End Function
+
         Private Function Attribute(ByVal F() As String) As AttributeMetadata
             Dim A As AttributeMetadata
             Dim Type As AttributeType = [Enum].Parse(GetType(AttributeType), F(2))

@@ -137,10 +137,16 @@ Namespace Microsoft.Crm.Sdk
 
     Public Class StateProperty
         Inherits TypedProperty(Of String)
+        Public Sub New(ByVal Name As String, ByVal Value As String)
+            MyBase.New(Name, Value)
+        End Sub
     End Class
 
     Public Class StatusProperty
         Inherits TypedProperty(Of Status)
+        Public Sub New(ByVal Name As String, ByVal Value As Status)
+            MyBase.New(Name, Value)
+        End Sub
     End Class
 
     Public Class CrmFloatProperty
@@ -233,6 +239,9 @@ Namespace Microsoft.Crm.Sdk
 
     Public Class Status
         Inherits CrmValue(Of Integer)
+        Public Sub New(ByVal Value As Integer)
+            MyBase.New(Value)
+        End Sub
     End Class
 
     Public Class CrmFloat

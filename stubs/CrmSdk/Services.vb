@@ -49,6 +49,17 @@ Namespace Microsoft.Crm.SdkTypeProxy
         Public Property BusinessEntityCollection As New BusinessEntityCollection
     End Class
 
+    ' A record in the typed form that the server's proxy classes give; the plain Retrieve
+    ' answers with one, not with a DynamicEntity.
+    Public Class TypedEntity
+        Inherits BusinessEntity
+        Public ReadOnly Property Record As DynamicEntity
+
+        Public Sub New(ByVal Record As DynamicEntity)
+            Me.Record = Record
+        End Sub
+    End Class
+
     Public Class CrmService
         Public Property Url As String
         Public Property Credentials As System.Net.ICredentials
@@ -59,7 +70,7 @@ Namespace Microsoft.Crm.SdkTypeProxy
         ' Stores a copy under a new id, held in the key property <entityname>id.
         Public Function Create(ByVal Entity As BusinessEntity) As Guid
             Dim D As DynamicEntity = Entity
-            Schema.Entity(D.Name)
+            Check(D)
             Dim ID As Guid = Guid.NewGuid()
             Dim Stored As DynamicEntity = Copy(D, Nothing)
             Stored.Properties(D.Name & "id") = New KeyProperty(D.Name & "id", New Key(ID))
@@ -68,12 +79,13 @@ Namespace Microsoft.Crm.SdkTypeProxy
         End Function
 
         Public Function Retrieve(ByVal EntityName As String, ByVal ID As Guid, ByVal Columns As ColumnSetBase) As BusinessEntity
-            Return Copy(Find(EntityName, ID), Columns)
+            Return New TypedEntity(Copy(Find(EntityName, ID), Columns))
         End Function
 
         ' Replaces the properties sent on the record that the key property names.
         Public Sub Update(ByVal Entity As BusinessEntity)
             Dim D As DynamicEntity = Entity
+            Check(D)
             Dim K As Key = TryCast(D.Properties(D.Name & "id"), Key)
             Dim Stored As DynamicEntity = Find(D.Name, If(K Is Nothing, Guid.Empty, K.Value))
             For Each P As [Property] In Copy(D, Nothing).Properties
@@ -84,7 +96,7 @@ Namespace Microsoft.Crm.SdkTypeProxy
         Public Function Execute(ByVal Request As Request) As Response
             If TypeOf Request Is RetrieveRequest Then
                 Dim R As RetrieveRequest = Request
-                Return New RetrieveResponse With {.BusinessEntity = Retrieve(R.Target.EntityName, R.Target.EntityId, R.ColumnSet)}
+                Return New RetrieveResponse With {.BusinessEntity = If(R.ReturnDynamicEntities, Copy(Find(R.Target.EntityName, R.Target.EntityId), R.ColumnSet), Retrieve(R.Target.EntityName, R.Target.EntityId, R.ColumnSet))}
             End If
             ' The records of EntityName that meet the criteria, page PageNumber of Count rows.
             Dim Q As QueryExpression = CType(Request, RetrieveMultipleRequest).Query
@@ -105,10 +117,26 @@ Namespace Microsoft.Crm.SdkTypeProxy
             Return Stored
         End Function
 
+        ' The entity must exist, and each property sent must name one of its attributes and be
+        ' of the class that the attribute's type takes; a date must be in the sortable form
+        ' yyyy-MM-ddTHH:mm:ss.
+        Private Shared Sub Check(ByVal Entity As DynamicEntity)
+            Schema.Entity(Entity.Name)
+            For Each P As [Property] In Entity.Properties.Where(Function(X) X IsNot Nothing)
+                If Not Schema.Takes(Schema.Attribute(Entity.Name, P.Name).AttributeType.Value).Contains(P.GetType()) Then
+                    Throw Fault("The attribute " & P.Name & " of " & Entity.Name & " does not take a " & P.GetType().Name)
+                End If
+                If TypeOf P Is CrmDateTimeProperty AndAlso Not DateTime.TryParseExact(CType(P, CrmDateTimeProperty).Value.Value, "s", Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, Nothing) Then
+                    Throw Fault("The value of " & P.Name & " is not a valid date")
+                End If
+            Next
+        End Sub
+
         ' The record's properties that the columns name (all where they name none), always
-        ' with its key, in a collection of its own.
+        ' with its key, in a collection of its own. Each column must be an attribute.
         Private Shared Function Copy(ByVal Entity As DynamicEntity, ByVal Columns As ColumnSetBase) As DynamicEntity
             Dim Names As ColumnSet = TryCast(Columns, ColumnSet)
+            If Names IsNot Nothing Then Names.Attributes.ForEach(Sub(N) Schema.Attribute(Entity.Name, N))
             Dim C As New DynamicEntity(Entity.Name) With {.Properties = New PropertyCollection}
             For Each P As [Property] In Entity.Properties
                 If P IsNot Nothing AndAlso (Names Is Nothing OrElse Names.Attributes.Contains(P.Name) OrElse P.Name = Entity.Name & "id") Then

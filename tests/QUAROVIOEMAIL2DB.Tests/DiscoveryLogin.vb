@@ -34,10 +34,12 @@ Public Class DiscoveryLogin
         Assert.Equal({"lastname|Ticket", "contactid|" & ID}, Lines(F))
     End Sub
 
-    ' No organization matches: Login still answers OK, and the services stay unset.
+    ' No organization matches: Login answers an error, and no service, not even the one of
+    ' an earlier Login, stays set.
     <Fact> Public Sub LoginWithUnknownOrganization()
         Dim MCRM As CRM = New MSCRM4
-        Assert.Equal("OK", MCRM.Login(URL & "|OtherOrg||fred|secret"))
+        Assert.Equal("OK", MCRM.Login(URL & "|SampleTestOrg||fred|secret"))
+        Assert.Equal("ERROR: Organization OtherOrg Not Found", MCRM.Login(URL & "|OtherOrg||fred|secret"))
         Assert.Equal("NOT READY", MCRM.Status())
     End Sub
 End Class

@@ -63,6 +63,8 @@ Public Class Jobs
         Dim LastName As String = Nothing
         Dim ID As String = NewContact(LastName)
         Assert.Equal("OK:" & ID & ",Fred,fred@example.com,", MCRM.QuerySingle("contact", "contactid,firstname,emailaddress1,fullname", False, Param("lastname|Equal|" & LastName)))
+        ' A first column that the record lacks still keeps its place.
+        Assert.Equal("OK:,Fred", MCRM.QuerySingle("contact", "telephone1,firstname", False, Param("lastname|Equal|" & LastName)))
     End Sub
 
     <Fact> Public Sub QueryMultiple()
@@ -83,6 +85,6 @@ Public Class Jobs
         Assert.StartsWith("OK: ", R)
         Dim F As String = Out()
         Assert.Equal("OK", MCRM.Retrieve("annotation", R.Substring(4), F))
-        Assert.Equal({"subject|a.txt", "filename|a.txt", "mimetype|application/octetstream", "objectid|" & ID, "documentbody|SGVsbG8=", "annotationid|" & R.Substring(4)}, Lines(F))
+        Assert.Equal({"subject|a.txt", "filename|a.txt", "mimetype|application/octet-stream", "objectid|" & ID, "documentbody|SGVsbG8=", "annotationid|" & R.Substring(4)}, Lines(F))
     End Sub
 End Class

@@ -47,25 +47,30 @@ Public Class Rules
     End Sub
 
     ' Blank lines are skipped, the value is the rest of the line, and the type column picks the
-    ' property; a type that StringToProperty doesn't know, or a picklist that is no number, sends nothing.
+    ' property; a type that StringToProperty doesn't know, or a picklist that is no number, sends
+    ' nothing, and a value that fails to convert is an error.
     <Fact> Public Sub ParamFileAndFieldTypes()
         Dim Parent As String = Guid.NewGuid().ToString()
-        Dim ID As String = MCRM.Create("contact", Param("lastname|String|Smith, Jr|Sr", "", "numberofchildren|Integer|3", "donotemail|Boolean|yes",
-            "gendercode|Picklist|2", "statuscode|Status|x", "parentcustomerid|Customer|account " & Parent, "creditlimit|Money|12.50", "description|Text|x")).Substring(3)
+        Dim ID As String = MCRM.Create("contact", Param("lastname|String|Smith, Jr|Sr", "", "numberofchildren|Integer|3", "donotemail|Boolean|yes", "gendercode|Picklist|2",
+            "statuscode|Status|3", "parentcustomerid|Customer|account " & Parent, "creditlimit|Money|12.50", "birthdate|DateTime|2026-02-01 09:30", "description|Text|x")).Substring(3)
+        Assert.Equal("OK", MCRM.Update("contact", ID, Param("gendercode|Picklist|x", "statecode|State|Inactive")))
         Dim F As String = Out()
         Assert.Equal("OK", MCRM.Retrieve("contact", ID, F))
-        Assert.Equal({"lastname|Smith" & Chr(30) & " Jr|Sr", "numberofchildren|3", "donotemail|True", "gendercode|2", "parentcustomerid|" & Parent, "creditlimit|12.50", "contactid|" & ID}, Lines(F))
+        Assert.Equal({"lastname|Smith" & Chr(30) & " Jr|Sr", "numberofchildren|3", "donotemail|True", "gendercode|2", "statuscode|3", "parentcustomerid|" & Parent,
+            "creditlimit|12.50", "birthdate|2026-02-01T09:30:00", "contactid|" & ID, "statecode|Inactive"}, Lines(F))
+        Assert.StartsWith("ERROR: System.ArgumentException: Field parentcustomerid: ", MCRM.Create("contact", Param("lastname|String|X", "parentcustomerid|Customer|account " & ID.Substring(1))))
         Assert.Equal("OK:3,True", MCRM.QuerySingle("contact", "numberofchildren,donotemail", False, Param("contactid|Equal|" & ID)))
     End Sub
 
     ' UseOr joins the conditions with Or; Like takes % wildcards; an operator name that isn't
-    ' known is Equal.
+    ' known is an error.
     <Fact> Public Sub Conditions()
         Dim Name As String = Unique()
         Dim A As String = MCRM.Create("contact", Param("lastname|String|" & Name & "A", "firstname|String|Ann")).Substring(3)
         Dim B As String = MCRM.Create("contact", Param("lastname|String|" & Name & "B", "firstname|String|Bob")).Substring(3)
-        Dim Query As String = Param("lastname|Equals|" & Name & "A", "firstname|Equal|Bob")
+        Dim Query As String = Param("lastname|Equal|" & Name & "A", "firstname|Equal|Bob")
         Assert.Equal("NOT FOUND", MCRM.QuerySingle("contact", "contactid", False, Query))
+        Assert.StartsWith("ERROR: System.ArgumentException: Unknown Operator Equals", MCRM.QuerySingle("contact", "contactid", False, Param("lastname|Equals|" & Name & "A")))
         Dim F As String = Out()
         Assert.Equal("OK:2:contactid", MCRM.QueryMultiple("contact", "contactid", True, 25, Query, F))
         Assert.Equal({A, B}, Lines(F))
