@@ -84,21 +84,25 @@ Public Class MSCRM2011
         ' MiscStatus key
         Dim stubKey As RegistryKey = k.CreateSubKey("MiscStatus")
         stubKey.SetValue("", "131201")
+        stubKey.Close()
 
         ' TypeLib key
         stubKey = k.CreateSubKey("TypeLib")
         Dim libid As Guid = Marshal.GetTypeLibGuidForAssembly(t.Assembly)
         stubKey.SetValue("", libid.ToString("B"))
+        stubKey.Close()
 
         ' Version key
         stubKey = k.CreateSubKey("Version")
         Dim assemblyVersion As Version = t.Assembly.GetName.Version
         Dim sVersion As String = assemblyVersion.ToString
         ' This keeps a usable version string in the registry when the assembly carries no version.
-        If sVersion = "0.0" Then
+        If sVersion = "0.0.0.0" Then
             sVersion = "1.0"
         End If
         stubKey.SetValue("", sVersion)
+        stubKey.Close()
+        k.Close()
     End Sub
 
     <ComUnregisterFunction()> _
@@ -589,10 +593,9 @@ Public Class MSCRM2011
                 Next
 
                 For Each c In aColumns
-                    ' This uses ToString directly, not AttributeToString. Commas and line breaks
-                    ' inside values are not escaped, and option sets and references print as their
-                    ' type names.
-                    If item.Attributes.Contains(c) Then sValue = item.Item(c).ToString() Else sValue = ""
+                    ' AttributeToString escapes commas and line breaks inside values, and gives
+                    ' option sets, references and money as their values.
+                    If item.Attributes.Contains(c) Then sValue = AttributeToString(item.Item(c)) Else sValue = ""
                     sOut.Write(If(first, sValue, "," + sValue))
                     If first Then first = False
                 Next
@@ -704,9 +707,9 @@ Public Class MSCRM2011
                 Else
                     first = True
                     For Each Col In ColumnsArr
-                        ' The value is turned into a String before AttributeToString sees it, so
-                        ' only the string escaping branch applies here.
-                        If item.Attributes.Contains(Col) Then Value = AttributeToString(item.Item(Col).ToString()) Else Value = ""
+                        ' AttributeToString sees the value itself, so option sets, references and
+                        ' money give their values.
+                        If item.Attributes.Contains(Col) Then Value = AttributeToString(item.Item(Col)) Else Value = ""
                         sOut.Write(If(first, Value, "," + Value))
                         If first Then first = False
                     Next
@@ -749,6 +752,7 @@ Public Class MSCRM2011
         Dim sResult As String
         Dim Result As String = ""
         Dim Value As String = ""
+        Dim first As Boolean = True
         Try
 
             If EntityType.Length = 0 Then
@@ -812,7 +816,7 @@ Public Class MSCRM2011
                     Else
                         Value = ""
                     End If
-                    If Result.Length > 0 Then Value = "," + Value
+                    If first Then first = False Else Value = "," + Value
                     Result = Result + Value
                 Next
 
@@ -838,11 +842,11 @@ Public Class MSCRM2011
         Dim e As ConditionOperator
 
         ' This parse is case-sensitive and also accepts numeric strings. "Like" maps to Like, but
-        ' "like" or any unknown name falls back to Equal without an error.
+        ' "like" or any unknown name raises an error, which the query returns as "ERROR: ...".
         If [Enum].TryParse(Of ConditionOperator)(Op, e) Then
             Return e
         Else
-            Return ConditionOperator.Equal
+            Throw New ArgumentException("Unknown Operator " + Op)
         End If
 
     End Function
@@ -952,6 +956,8 @@ Public Class MSCRM2011
             ' for lookup, customer and owner fields, so a retrieved reference can be fed back into
             ' Create or Update.
             Return e.LogicalName + " " + e.Id.ToString()
+        ElseIf TypeOf Att Is Money Then
+            Return DirectCast(Att, Money).Value.ToString
         Else
             Try
                 sAttributeValue = Att.ToString()
@@ -973,7 +979,8 @@ Public Class MSCRM2011
         Dim ir As String
         Dim ref As EntityReference
         Dim refOwner As EntityReference
-        Dim PartyListl As List(Of EntityReference)
+        Dim PartyListl As List(Of Entity)
+        Dim Party As Entity
         Dim e As Guid
         Dim b As Boolean
         Dim m As Money
@@ -1018,18 +1025,21 @@ Public Class MSCRM2011
 
                 Case "partylist"
 
-                    PartyListl = New List(Of EntityReference)()
-                    ' The expected form is comma-separated "name guid" pairs. Any pair without a
-                    ' space throws, and the catch below turns the whole value into Nothing.
+                    PartyListl = New List(Of Entity)()
+                    ' The expected form is comma-separated "name guid" pairs, each sent as an
+                    ' activity party whose partyid refers to the record. Any pair without a space
+                    ' throws, and the catch below reports it.
                     rFieldsX = Val.Split(",")
 
                     For Each ir In rFieldsX
                         rFieldsO = ir.Split(" ")
-                        PartyListl.Add(New EntityReference(rFieldsO(0), New Guid(rFieldsO(1))))
+                        Party = New Entity("activityparty")
+                        Party.Attributes("partyid") = New EntityReference(rFieldsO(0), New Guid(rFieldsO(1)))
+                        PartyListl.Add(Party)
 
                     Next
 
-                    Return PartyListl.ToArray
+                    Return New EntityCollection(PartyListl)
 
                 Case "decimal"
                     ' Unparseable numbers become 0 rather than raising an error, so bad input is
@@ -1064,16 +1074,16 @@ Public Class MSCRM2011
 
 
         Catch exThrown As Exception
-            ' Any parse failure here, such as a bad Guid, makes the attribute Nothing. The caller
-            ' then sends the field as null instead of failing the request.
-            Return Nothing
+            ' Any parse failure here, such as a bad Guid, fails the request instead of sending
+            ' the field as null.
+            Throw New ArgumentException("Value " + Val + ": " + exThrown.Message, exThrown)
 
         End Try
 
     End Function
 
     Private Function MimeType(ByVal Filename As String) As String
-        Dim sLookFor As String = "application/octetstream"
+        Dim sLookFor As String = "application/octet-stream"
         Dim sT As String
         Dim rk As RegistryKey
 
@@ -1086,6 +1096,7 @@ Public Class MSCRM2011
             If Not rk Is Nothing AndAlso Not rk.GetValue("Content Type") Is Nothing Then
                 sLookFor = rk.GetValue("Content Type").ToString()
             End If
+            If Not rk Is Nothing Then rk.Close()
         Catch ex As Exception
 
         End Try
