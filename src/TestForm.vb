@@ -19,31 +19,31 @@ Public Class TestForm
     End Sub
 
     Private Sub btnList_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnList.Click
-        Save.ShowDialog()
+        If Save.ShowDialog() <> System.Windows.Forms.DialogResult.OK Then Exit Sub
         Dim File As String = Save.FileName
         MsgBox(MCRM.ListEntities(File))
     End Sub
 
     Private Sub btnDescribe_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnDescribe.Click
-        Save.ShowDialog()
+        If Save.ShowDialog() <> System.Windows.Forms.DialogResult.OK Then Exit Sub
         Dim File As String = Save.FileName
         MsgBox(MCRM.DescribeEntity(txtEntityName.Text, File))
     End Sub
 
     Private Sub btnCreate_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnCreate.Click
-        Open.ShowDialog()
+        If Open.ShowDialog() <> System.Windows.Forms.DialogResult.OK Then Exit Sub
         Dim File As String = Open.FileName
         MsgBox(MCRM.Create(txtEntityName.Text, File))
     End Sub
 
     Private Sub btnUpdate_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnUpdate.Click
-        Open.ShowDialog()
+        If Open.ShowDialog() <> System.Windows.Forms.DialogResult.OK Then Exit Sub
         Dim File As String = Open.FileName
         MsgBox(MCRM.Update(txtEntityName.Text, txtEntityID.Text, File))
     End Sub
 
     Private Sub btnQuerySingle_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnQuerySingle.Click
-        Open.ShowDialog()
+        If Open.ShowDialog() <> System.Windows.Forms.DialogResult.OK Then Exit Sub
         Dim strFile As String = Open.FileName
         ' The field list starts with the entity name plus "id", so "contact" gives
         ' "contactid,firstname,emailaddress1,fullname". The result replaces the ID box, which
@@ -52,11 +52,11 @@ Public Class TestForm
     End Sub
 
     Private Sub btnQueryMultiple_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnQueryMultiple.Click
-        Open.ShowDialog()
+        If Open.ShowDialog() <> System.Windows.Forms.DialogResult.OK Then Exit Sub
         If Open.FileName.Length = 0 Then
             Exit Sub
         End If
-        Save.ShowDialog()
+        If Save.ShowDialog() <> System.Windows.Forms.DialogResult.OK Then Exit Sub
         If Save.FileName.Length = 0 Then
             Exit Sub
         End If
@@ -64,7 +64,7 @@ Public Class TestForm
     End Sub
 
     Private Sub btnAttach_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnAttach.Click
-        Open.ShowDialog()
+        If Open.ShowDialog() <> System.Windows.Forms.DialogResult.OK Then Exit Sub
         If Open.FileName.Length = 0 Then
             Exit Sub
         End If
@@ -74,7 +74,7 @@ Public Class TestForm
     End Sub
 
     Private Sub btnRetrieve_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnRetrieve.Click
-        Save.ShowDialog()
+        If Save.ShowDialog() <> System.Windows.Forms.DialogResult.OK Then Exit Sub
         If Save.FileName.Length = 0 Then
             Exit Sub
         End If
