@@ -23,22 +23,22 @@ Partial Class TestForm
     <System.Diagnostics.DebuggerStepThrough()> _
     Private Sub InitializeComponent()
         Me.txtOrg = New System.Windows.Forms.TextBox()
-        Me.Label26 = New System.Windows.Forms.Label()
+        Me.lblOrg = New System.Windows.Forms.Label()
         Me.txtURL = New System.Windows.Forms.TextBox()
-        Me.Label25 = New System.Windows.Forms.Label()
+        Me.lblURL = New System.Windows.Forms.Label()
         Me.txtPass = New System.Windows.Forms.TextBox()
-        Me.Label1 = New System.Windows.Forms.Label()
+        Me.lblPass = New System.Windows.Forms.Label()
         Me.lblUser = New System.Windows.Forms.Label()
         Me.txtUser = New System.Windows.Forms.TextBox()
-        Me.Button1 = New System.Windows.Forms.Button()
+        Me.btnLogin = New System.Windows.Forms.Button()
         Me.Open = New System.Windows.Forms.OpenFileDialog()
         Me.Save = New System.Windows.Forms.SaveFileDialog()
         Me.btnList = New System.Windows.Forms.Button()
         Me.txtEntityName = New System.Windows.Forms.TextBox()
         Me.btnDescribe = New System.Windows.Forms.Button()
-        Me.Label2 = New System.Windows.Forms.Label()
+        Me.lblEntity = New System.Windows.Forms.Label()
         Me.btnCreate = New System.Windows.Forms.Button()
-        Me.Label3 = New System.Windows.Forms.Label()
+        Me.lblID = New System.Windows.Forms.Label()
         Me.txtEntityID = New System.Windows.Forms.TextBox()
         Me.btnUpdate = New System.Windows.Forms.Button()
         Me.btnQuerySingle = New System.Windows.Forms.Button()
@@ -55,14 +55,14 @@ Partial Class TestForm
         Me.txtOrg.TabIndex = 19
         Me.txtOrg.Text = "SampleTestOrg"
         '
-        'Label26
+        'lblOrg
         '
-        Me.Label26.AutoSize = True
-        Me.Label26.Location = New System.Drawing.Point(252, 44)
-        Me.Label26.Name = "Label26"
-        Me.Label26.Size = New System.Drawing.Size(24, 13)
-        Me.Label26.TabIndex = 18
-        Me.Label26.Text = "Org"
+        Me.lblOrg.AutoSize = True
+        Me.lblOrg.Location = New System.Drawing.Point(252, 44)
+        Me.lblOrg.Name = "lblOrg"
+        Me.lblOrg.Size = New System.Drawing.Size(24, 13)
+        Me.lblOrg.TabIndex = 18
+        Me.lblOrg.Text = "Org"
         '
         'txtURL
         '
@@ -72,14 +72,14 @@ Partial Class TestForm
         Me.txtURL.TabIndex = 17
         Me.txtURL.Text = "http://crmhost.example:5555/"
         '
-        'Label25
+        'lblURL
         '
-        Me.Label25.AutoSize = True
-        Me.Label25.Location = New System.Drawing.Point(8, 44)
-        Me.Label25.Name = "Label25"
-        Me.Label25.Size = New System.Drawing.Size(29, 13)
-        Me.Label25.TabIndex = 16
-        Me.Label25.Text = "URL"
+        Me.lblURL.AutoSize = True
+        Me.lblURL.Location = New System.Drawing.Point(8, 44)
+        Me.lblURL.Name = "lblURL"
+        Me.lblURL.Size = New System.Drawing.Size(29, 13)
+        Me.lblURL.TabIndex = 16
+        Me.lblURL.Text = "URL"
         '
         'txtPass
         '
@@ -90,14 +90,14 @@ Partial Class TestForm
         Me.txtPass.Text = "YOUR_PASSWORD"
         Me.txtPass.UseSystemPasswordChar = True
         '
-        'Label1
+        'lblPass
         '
-        Me.Label1.AutoSize = True
-        Me.Label1.Location = New System.Drawing.Point(252, 15)
-        Me.Label1.Name = "Label1"
-        Me.Label1.Size = New System.Drawing.Size(53, 13)
-        Me.Label1.TabIndex = 14
-        Me.Label1.Text = "Password"
+        Me.lblPass.AutoSize = True
+        Me.lblPass.Location = New System.Drawing.Point(252, 15)
+        Me.lblPass.Name = "lblPass"
+        Me.lblPass.Size = New System.Drawing.Size(53, 13)
+        Me.lblPass.TabIndex = 14
+        Me.lblPass.Text = "Password"
         '
         'lblUser
         '
@@ -115,14 +115,14 @@ Partial Class TestForm
         Me.txtUser.Size = New System.Drawing.Size(203, 20)
         Me.txtUser.TabIndex = 12
         '
-        'Button1
+        'btnLogin
         '
-        Me.Button1.Location = New System.Drawing.Point(11, 67)
-        Me.Button1.Name = "Button1"
-        Me.Button1.Size = New System.Drawing.Size(484, 23)
-        Me.Button1.TabIndex = 20
-        Me.Button1.Text = "Login"
-        Me.Button1.UseVisualStyleBackColor = True
+        Me.btnLogin.Location = New System.Drawing.Point(11, 67)
+        Me.btnLogin.Name = "btnLogin"
+        Me.btnLogin.Size = New System.Drawing.Size(484, 23)
+        Me.btnLogin.TabIndex = 20
+        Me.btnLogin.Text = "Login"
+        Me.btnLogin.UseVisualStyleBackColor = True
         '
         'Open
         '
@@ -153,14 +153,14 @@ Partial Class TestForm
         Me.btnDescribe.Text = "Describe"
         Me.btnDescribe.UseVisualStyleBackColor = True
         '
-        'Label2
+        'lblEntity
         '
-        Me.Label2.AutoSize = True
-        Me.Label2.Location = New System.Drawing.Point(12, 129)
-        Me.Label2.Name = "Label2"
-        Me.Label2.Size = New System.Drawing.Size(33, 13)
-        Me.Label2.TabIndex = 25
-        Me.Label2.Text = "Entity"
+        Me.lblEntity.AutoSize = True
+        Me.lblEntity.Location = New System.Drawing.Point(12, 129)
+        Me.lblEntity.Name = "lblEntity"
+        Me.lblEntity.Size = New System.Drawing.Size(33, 13)
+        Me.lblEntity.TabIndex = 25
+        Me.lblEntity.Text = "Entity"
         '
         'btnCreate
         '
@@ -171,14 +171,14 @@ Partial Class TestForm
         Me.btnCreate.Text = "Create"
         Me.btnCreate.UseVisualStyleBackColor = True
         '
-        'Label3
+        'lblID
         '
-        Me.Label3.AutoSize = True
-        Me.Label3.Location = New System.Drawing.Point(12, 185)
-        Me.Label3.Name = "Label3"
-        Me.Label3.Size = New System.Drawing.Size(18, 13)
-        Me.Label3.TabIndex = 28
-        Me.Label3.Text = "ID"
+        Me.lblID.AutoSize = True
+        Me.lblID.Location = New System.Drawing.Point(12, 185)
+        Me.lblID.Name = "lblID"
+        Me.lblID.Size = New System.Drawing.Size(18, 13)
+        Me.lblID.TabIndex = 28
+        Me.lblID.Text = "ID"
         '
         'txtEntityID
         '
@@ -242,20 +242,20 @@ Partial Class TestForm
         Me.Controls.Add(Me.btnQueryMultiple)
         Me.Controls.Add(Me.btnQuerySingle)
         Me.Controls.Add(Me.btnUpdate)
-        Me.Controls.Add(Me.Label3)
+        Me.Controls.Add(Me.lblID)
         Me.Controls.Add(Me.txtEntityID)
         Me.Controls.Add(Me.btnCreate)
-        Me.Controls.Add(Me.Label2)
+        Me.Controls.Add(Me.lblEntity)
         Me.Controls.Add(Me.btnDescribe)
         Me.Controls.Add(Me.txtEntityName)
         Me.Controls.Add(Me.btnList)
-        Me.Controls.Add(Me.Button1)
+        Me.Controls.Add(Me.btnLogin)
         Me.Controls.Add(Me.txtOrg)
-        Me.Controls.Add(Me.Label26)
+        Me.Controls.Add(Me.lblOrg)
         Me.Controls.Add(Me.txtURL)
-        Me.Controls.Add(Me.Label25)
+        Me.Controls.Add(Me.lblURL)
         Me.Controls.Add(Me.txtPass)
-        Me.Controls.Add(Me.Label1)
+        Me.Controls.Add(Me.lblPass)
         Me.Controls.Add(Me.lblUser)
         Me.Controls.Add(Me.txtUser)
         Me.Name = "TestForm"
@@ -265,22 +265,22 @@ Partial Class TestForm
 
     End Sub
     Friend WithEvents txtOrg As System.Windows.Forms.TextBox
-    Friend WithEvents Label26 As System.Windows.Forms.Label
+    Friend WithEvents lblOrg As System.Windows.Forms.Label
     Friend WithEvents txtURL As System.Windows.Forms.TextBox
-    Friend WithEvents Label25 As System.Windows.Forms.Label
+    Friend WithEvents lblURL As System.Windows.Forms.Label
     Friend WithEvents txtPass As System.Windows.Forms.TextBox
-    Friend WithEvents Label1 As System.Windows.Forms.Label
+    Friend WithEvents lblPass As System.Windows.Forms.Label
     Friend WithEvents lblUser As System.Windows.Forms.Label
     Friend WithEvents txtUser As System.Windows.Forms.TextBox
-    Friend WithEvents Button1 As System.Windows.Forms.Button
+    Friend WithEvents btnLogin As System.Windows.Forms.Button
     Friend WithEvents Open As System.Windows.Forms.OpenFileDialog
     Friend WithEvents Save As System.Windows.Forms.SaveFileDialog
     Friend WithEvents btnList As System.Windows.Forms.Button
     Friend WithEvents txtEntityName As System.Windows.Forms.TextBox
     Friend WithEvents btnDescribe As System.Windows.Forms.Button
-    Friend WithEvents Label2 As System.Windows.Forms.Label
+    Friend WithEvents lblEntity As System.Windows.Forms.Label
     Friend WithEvents btnCreate As System.Windows.Forms.Button
-    Friend WithEvents Label3 As System.Windows.Forms.Label
+    Friend WithEvents lblID As System.Windows.Forms.Label
     Friend WithEvents txtEntityID As System.Windows.Forms.TextBox
     Friend WithEvents btnUpdate As System.Windows.Forms.Button
     Friend WithEvents btnQuerySingle As System.Windows.Forms.Button

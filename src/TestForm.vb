@@ -5,17 +5,17 @@ Public Class TestForm
         MCRM = New MSCRM4
     End Sub
 
-    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
-        Dim strURL As String
+    Private Sub btnLogin_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnLogin.Click
+        Dim strResponse As String
         If txtUser.Text.Length = 0 Then
             ' Login takes one pipe-separated string with five fields, URL|Org||User|Pass, and the
             ' third is always empty. With no user name, the user and password fields are sent
             ' empty too.
-            strURL = MCRM.Login(txtURL.Text & "|" & txtOrg.Text & "|||")
+            strResponse = MCRM.Login(txtURL.Text & "|" & txtOrg.Text & "|||")
         Else
-            strURL = MCRM.Login(txtURL.Text & "|" & txtOrg.Text & "||" & txtUser.Text & "|" & txtPass.Text)
+            strResponse = MCRM.Login(txtURL.Text & "|" & txtOrg.Text & "||" & txtUser.Text & "|" & txtPass.Text)
         End If
-        MsgBox(strURL, MsgBoxStyle.OkCancel, "CRM Response")
+        MsgBox(strResponse, MsgBoxStyle.OkCancel, "CRM Response")
     End Sub
 
     Private Sub btnList_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnList.Click
