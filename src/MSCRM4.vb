@@ -24,7 +24,7 @@ Public Class MSCRM4
     Public Const InterfaceId As String = "3cc04656-bed2-4220-8c08-f0091bb73a9d"
     Public Const EventsId As String = "9d9f720d-91f5-4b49-a1d6-9e9e94f31d1a"
 
-    ' Copied form CRM.NET
+    ' Copied from CRM.NET
     Private URL As String
     Private Organization As String
     Private Domain As String
@@ -125,7 +125,6 @@ Public Class MSCRM4
 #End Region
     ' Errors that are unhandled are caught and reported
     Public Sub FatalHandler(ByVal sender As Object, ByVal args As System.UnhandledExceptionEventArgs)
-        Dim e As Exception = CType(args.ExceptionObject, Exception)
         ' Nothing to log with 
     End Sub
 
@@ -155,7 +154,6 @@ Public Class MSCRM4
             ' where the four flags come from BoolToY. Example: "statuscode|Status
             ' Reason|Status|Y|Y|Y|N|" for an attribute with no extra data.
             For Each Attribute In Res.EntityMetadata.Attributes
-                Dim A As AttributeMetadata = Attribute
                 SB = New System.Text.StringBuilder()
                 AttType = Attribute.AttributeType.Value
                 Select Case AttType
@@ -218,7 +216,6 @@ Public Class MSCRM4
                     ' SystemRequired and Required both count as required.
                     S.WriteLine(Join(New String() {Attribute.LogicalName, Attribute.DisplayName.UserLocLabel.Label.ToString(), AttType.ToString("G"), BoolToY(Attribute.ValidForCreate), BoolToY(Attribute.ValidForUpdate), BoolToY(Attribute.ValidForRead), BoolToY((Attribute.RequiredLevel.Value = AttributeRequiredLevel.SystemRequired) Or (Attribute.RequiredLevel.Value = AttributeRequiredLevel.Required)), FieldData}, "|"))
                 End If
-                A = Nothing
             Next
             RetStr = "OK"
         Catch ex As Exception
@@ -245,8 +242,7 @@ Public Class MSCRM4
             Req.RetrieveAsIfPublished = True
             Dim MetadataResponse As RetrieveAllEntitiesResponse = CType(Meta.Execute(Req), RetrieveAllEntitiesResponse)
             S = New System.IO.StreamWriter(ToFile, False, UTF8)
-            For Each MetaData As EntityMetadata In MetadataResponse.CrmMetadata
-                Dim EM As EntityMetadata = MetaData
+            For Each EM As EntityMetadata In MetadataResponse.CrmMetadata
                 If EM.DisplayName Is Nothing Then
                     N = ""
                 Else
@@ -261,7 +257,6 @@ Public Class MSCRM4
                 If N.Length > 0 Then
                     S.WriteLine(Join(New String() {EM.LogicalName, N}, "|"))
                 End If
-                EM = Nothing
             Next
             RetStr = "OK"
         Catch ex As Exception
@@ -281,7 +276,7 @@ Public Class MSCRM4
         Dim RetStr As String
         Try
             '  URL|Organization|Domain|Username|Password
-            Dim S() As String = LoginParams.Split(CChar("|"))
+            Dim S() As String = LoginParams.Split("|"c)
             URL = S(0)
             Organization = S(1)
             Domain = S(2)
@@ -448,7 +443,6 @@ Public Class MSCRM4
 
     '  Retrieve multiple records with a given Query
     <DispId(ComDispId.QueryManual)> Public Overrides Function QueryManual(ByVal Query As String, ByVal ToFile As String) As String
-        Dim Expression As New FilterExpression
         Dim IsFirst As Boolean
         Dim S As System.IO.StreamWriter = Nothing
         Dim F As List(Of String) = New List(Of String)
@@ -472,12 +466,8 @@ Public Class MSCRM4
                 IsFirst = True
                 '  Collect field names for output
                 For Each Prop As [Property] In entity.Properties
-                    Dim Pra As String
-                    Dim Pr As [Property] = Prop
-                    Pra = Pr.Name
-                    If F.Contains(Pra) Then
-                    Else
-                        F.Add(Pra)
+                    If Not F.Contains(Prop.Name) Then
+                        F.Add(Prop.Name)
                     End If
                 Next
                 ' F only grows, so a row carries just the fields seen up to and including that
@@ -547,7 +537,7 @@ Public Class MSCRM4
             If Columns.Length = 0 Then
                 Q.ColumnSet = New ColumnSet(New String() {EntityType + "id"})
             Else
-                CFile = Columns.Split(CChar(","))
+                CFile = Columns.Split(","c)
                 Q.ColumnSet = New ColumnSet(CFile)
             End If
             Q.EntityName = EntityType
@@ -634,7 +624,7 @@ Public Class MSCRM4
             If Columns.Length = 0 Then
                 Q.ColumnSet = New ColumnSet(New String() {EntityType + "id"})
             Else
-                CFile = Columns.Split(CChar(","))
+                CFile = Columns.Split(","c)
                 Q.ColumnSet = New ColumnSet(CFile)
             End If
             Q.EntityName = EntityType
@@ -696,8 +686,7 @@ Public Class MSCRM4
         Try
             ' These names, in declaration order, are exactly the text GetConditionOperator
             ' accepts.
-            Dim O As String = Join([Enum].GetNames(GetType(ConditionOperator)), ",")
-            Return O
+            Return Join([Enum].GetNames(GetType(ConditionOperator)), ",")
         Catch ex As Exception
             Return ""
         End Try
@@ -734,7 +723,7 @@ Public Class MSCRM4
 
             ' The note is linked to the target through objectid. A malformed EntityID throws and
             ' comes back as "ERROR: ...".
-            Note.Properties("objectid") = New LookupProperty("objectid", New Lookup(EntityType, New Guid(EntityID)))
+            Note.Properties("objectid") = New LookupProperty("objectid", New Lookup(EntityType, ID))
             FS = New System.IO.FileStream(FromFile, FileMode.Open, FileAccess.Read)
             ' The buffer is sized from the stream length through CInt, so files over
             ' Integer.MaxValue bytes throw. A zero-length file gives an empty array and an empty
@@ -772,7 +761,7 @@ Public Class MSCRM4
             StringOut = pk.Value.Value.ToString()
         ElseIf TypeOf pr Is LookupProperty Then
             Dim lk As LookupProperty = CType(pr, LookupProperty)
-            StringOut = CStr(lk.Value.Value.ToString())
+            StringOut = lk.Value.Value.ToString()
         ElseIf TypeOf pr Is StateProperty Then
             Dim st As StateProperty = CType(pr, StateProperty)
             StringOut = st.Value
@@ -784,7 +773,7 @@ Public Class MSCRM4
             StringOut = dp.Value.Value.ToString()
         ElseIf TypeOf pr Is CrmFloatProperty Then
             Dim fp As CrmFloatProperty = CType(pr, CrmFloatProperty)
-            StringOut = CStr(fp.Value.Value.ToString())
+            StringOut = fp.Value.Value.ToString()
         ElseIf TypeOf pr Is CrmMoneyProperty Then
             Dim cp As CrmMoneyProperty = CType(pr, CrmMoneyProperty)
             StringOut = cp.Value.Value.ToString()
@@ -793,19 +782,16 @@ Public Class MSCRM4
             StringOut = dt.Value.Value
         ElseIf TypeOf pr Is OwnerProperty Then
             Dim up As OwnerProperty = CType(pr, OwnerProperty)
-            StringOut = CStr(up.Value.Value.ToString())
+            StringOut = up.Value.Value.ToString()
         ElseIf TypeOf pr Is KeyProperty Then
             Dim key As KeyProperty = CType(pr, KeyProperty)
-            StringOut = CStr(key.Value.Value.ToString())
+            StringOut = key.Value.Value.ToString()
         ElseIf TypeOf pr Is CustomerProperty Then
             Dim cust As CustomerProperty = CType(pr, CustomerProperty)
-            StringOut = CStr(cust.Value.Value.ToString())
+            StringOut = cust.Value.Value.ToString()
         ElseIf TypeOf pr Is UniqueIdentifierProperty Then
             Dim uid As UniqueIdentifierProperty = CType(pr, UniqueIdentifierProperty)
             StringOut = uid.Value.Value.ToString()
-        ElseIf TypeOf pr Is OwnerProperty Then
-            Dim ot As OwnerProperty = CType(pr, OwnerProperty)
-            StringOut = CStr(ot.Value.Value.ToString())
         ElseIf TypeOf pr Is String Then
             StringOut = CStr(pr)
         ElseIf TypeOf pr Is CrmNumber Then
@@ -834,22 +820,19 @@ Public Class MSCRM4
             StringOut = dt.Value
         ElseIf TypeOf pr Is Owner Then
             Dim up As Owner = CType(pr, Owner)
-            StringOut = CStr(up.Value.ToString())
+            StringOut = up.Value.ToString()
         ElseIf TypeOf pr Is Key Then
             Dim key As Key = CType(pr, Key)
-            StringOut = CStr(key.Value.ToString())
+            StringOut = key.Value.ToString()
         ElseIf TypeOf pr Is Customer Then
             Dim cust As Customer = CType(pr, Customer)
-            StringOut = CStr(cust.Value.ToString())
+            StringOut = cust.Value.ToString()
         ElseIf TypeOf pr Is UniqueIdentifier Then
             Dim uid As UniqueIdentifier = CType(pr, UniqueIdentifier)
             StringOut = uid.Value.ToString()
-        ElseIf TypeOf pr Is Owner Then
-            Dim ot As Owner = CType(pr, Owner)
-            StringOut = ot.Value.ToString()
         ElseIf TypeOf pr Is Lookup Then
-            Dim ot As Lookup = CType(pr, Lookup)
-            StringOut = ot.type + "|" + CStr(ot.Value.ToString())
+            Dim lk As Lookup = CType(pr, Lookup)
+            StringOut = lk.type + "|" + lk.Value.ToString()
         ElseIf pr.GetType.IsPrimitive Then
             StringOut = pr.ToString
         Else
@@ -880,7 +863,7 @@ Public Class MSCRM4
                 Case "customer", "lookup", "owner"
                     ' A lookup value is "<entitytype> <guid>" separated by one space. A bare Guid
                     ' gets an empty entity type. A malformed Guid throws and the Catch reports it.
-                    Dim S() As String = Val.Split(CChar(" "))
+                    Dim S() As String = Val.Split(" "c)
                     If S.Count = 1 Then
                         Return New LookupProperty(PropertyName, New Lookup("", New Guid(Val)))
                     Else
@@ -952,14 +935,14 @@ Public Class MSCRM4
         Dim MTy As String = "application/octet-stream"
         Try
             Dim Extension As String = IO.Path.GetExtension(Filename).ToLower()
-            Dim RegVersion As RegistryKey
+            Dim ExtensionKey As RegistryKey
             ' Open HKEY_CLASSES_ROOT\.ext and look for Content Type
-            RegVersion = Registry.ClassesRoot.OpenSubKey(Extension)
-            If RegVersion IsNot Nothing Then
-                If RegVersion.GetValue("Content Type") IsNot Nothing Then
-                    MTy = RegVersion.GetValue("Content Type").ToString()
+            ExtensionKey = Registry.ClassesRoot.OpenSubKey(Extension)
+            If ExtensionKey IsNot Nothing Then
+                If ExtensionKey.GetValue("Content Type") IsNot Nothing Then
+                    MTy = ExtensionKey.GetValue("Content Type").ToString()
                 End If
-                RegVersion.Close()
+                ExtensionKey.Close()
             End If
         Catch ex As Exception
             ' No mime type found or error in lookup
@@ -993,15 +976,15 @@ Public Class MSCRM4
                 ' The organization name is compared case-insensitively. The loop does not stop at
                 ' a match, so if several names match, the last one's services are kept.
                 If orgDetail.OrganizationName.ToLower = Organization.ToLower Then
-                    Dim tickecRequest As New RetrieveCrmTicketRequest()
-                    tickecRequest.OrganizationName = orgDetail.OrganizationName
-                    tickecRequest.UserId = (Domain + "\" + Username)
-                    tickecRequest.Password = Password
-                    Dim ticketResponse As RetrieveCrmTicketResponse = CType(discoveryService.Execute(tickecRequest), RetrieveCrmTicketResponse)
+                    Dim ticketRequest As New RetrieveCrmTicketRequest()
+                    ticketRequest.OrganizationName = orgDetail.OrganizationName
+                    ticketRequest.UserId = (Domain + "\" + Username)
+                    ticketRequest.Password = Password
+                    Dim ticketResponse As RetrieveCrmTicketResponse = CType(discoveryService.Execute(ticketRequest), RetrieveCrmTicketResponse)
 
                     Dim RealToken As New CrmAuthenticationToken()
                     RealToken.AuthenticationType = 2
-                    RealToken.OrganizationName = tickecRequest.OrganizationName
+                    RealToken.OrganizationName = ticketRequest.OrganizationName
 
                     RealToken.CrmTicket = ticketResponse.CrmTicket
                     '  Impersonate - Run as the specified user
@@ -1023,14 +1006,14 @@ Public Class MSCRM4
     End Sub
 
     Private Function GetCrmService(ByVal Username As String, ByVal Password As String, ByVal URL As String, ByVal Organization As String, ByVal Domain As String, ByVal Impersonate As String) As CrmService
-        Dim NetworkOldService As CrmService = Nothing
+        Dim service As CrmService = Nothing
         ' Returns Nothing when discovery or the ticket request throws, and also when no
         ' organization matches.
         If Username.Length = 0 Then
-            NetworkOldService = GetCrmService(URL, Organization)
+            service = GetCrmService(URL, Organization)
             '  Impersonate - Run as the specified user
             If Impersonate.Length > 0 Then
-                NetworkOldService.CrmAuthenticationTokenValue.CallerId = New Guid(Impersonate)
+                service.CrmAuthenticationTokenValue.CallerId = New Guid(Impersonate)
             End If
         Else
             Try
@@ -1049,15 +1032,15 @@ Public Class MSCRM4
                 '  Then get a ticket + URLS for the service
                 For Each orgDetail As OrganizationDetail In orgsResponse.OrganizationDetails
                     If orgDetail.OrganizationName.ToLower = Organization.ToLower Then
-                        Dim tickecRequest As New RetrieveCrmTicketRequest()
-                        tickecRequest.OrganizationName = orgDetail.OrganizationName
-                        tickecRequest.UserId = Domain & "\" & Username
-                        tickecRequest.Password = Password
-                        Dim ticketResponse As RetrieveCrmTicketResponse = CType(discoveryService.Execute(tickecRequest), RetrieveCrmTicketResponse)
+                        Dim ticketRequest As New RetrieveCrmTicketRequest()
+                        ticketRequest.OrganizationName = orgDetail.OrganizationName
+                        ticketRequest.UserId = Domain & "\" & Username
+                        ticketRequest.Password = Password
+                        Dim ticketResponse As RetrieveCrmTicketResponse = CType(discoveryService.Execute(ticketRequest), RetrieveCrmTicketResponse)
 
                         Dim RealToken As New CrmAuthenticationToken()
                         RealToken.AuthenticationType = 2
-                        RealToken.OrganizationName = tickecRequest.OrganizationName
+                        RealToken.OrganizationName = ticketRequest.OrganizationName
 
                         RealToken.CrmTicket = ticketResponse.CrmTicket
                         '  Impersonate - Run as the specified user
@@ -1076,7 +1059,7 @@ Public Class MSCRM4
                 Return Nothing
             End Try
         End If
-        Return NetworkOldService
+        Return service
     End Function
 
     ''' <summary>
@@ -1129,15 +1112,15 @@ Public Class MSCRM4
             '  Then get a ticket + URLS for the service
             For Each orgDetail As OrganizationDetail In orgsResponse.OrganizationDetails
                 If orgDetail.OrganizationName.ToLower = Organization.ToLower Then
-                    Dim tickecRequest As New RetrieveCrmTicketRequest()
-                    tickecRequest.OrganizationName = orgDetail.OrganizationName
-                    tickecRequest.UserId = (Domain + "\" + Username)
-                    tickecRequest.Password = Password
-                    Dim ticketResponse As RetrieveCrmTicketResponse = CType(discoveryService.Execute(tickecRequest), RetrieveCrmTicketResponse)
+                    Dim ticketRequest As New RetrieveCrmTicketRequest()
+                    ticketRequest.OrganizationName = orgDetail.OrganizationName
+                    ticketRequest.UserId = (Domain + "\" + Username)
+                    ticketRequest.Password = Password
+                    Dim ticketResponse As RetrieveCrmTicketResponse = CType(discoveryService.Execute(ticketRequest), RetrieveCrmTicketResponse)
 
                     Dim RealToken As New CrmAuthenticationToken()
                     RealToken.AuthenticationType = 2
-                    RealToken.OrganizationName = tickecRequest.OrganizationName
+                    RealToken.OrganizationName = ticketRequest.OrganizationName
                     RealToken.CrmTicket = ticketResponse.CrmTicket
 
                     Dim RealMeta As New Global.Microsoft.Crm.SdkTypeProxy.Metadata.MetadataService()
