@@ -82,26 +82,26 @@ Public Class MSCRM2011
         k.CreateSubKey("Control").Close()
 
         ' MiscStatus key
-        Dim stubKey As RegistryKey = k.CreateSubKey("MiscStatus")
-        stubKey.SetValue("", "131201")
-        stubKey.Close()
+        Dim subKey As RegistryKey = k.CreateSubKey("MiscStatus")
+        subKey.SetValue("", "131201")
+        subKey.Close()
 
         ' TypeLib key
-        stubKey = k.CreateSubKey("TypeLib")
+        subKey = k.CreateSubKey("TypeLib")
         Dim libid As Guid = Marshal.GetTypeLibGuidForAssembly(t.Assembly)
-        stubKey.SetValue("", libid.ToString("B"))
-        stubKey.Close()
+        subKey.SetValue("", libid.ToString("B"))
+        subKey.Close()
 
         ' Version key
-        stubKey = k.CreateSubKey("Version")
+        subKey = k.CreateSubKey("Version")
         Dim assemblyVersion As Version = t.Assembly.GetName.Version
         Dim sVersion As String = assemblyVersion.ToString
         ' This keeps a usable version string in the registry when the assembly carries no version.
         If sVersion = "0.0.0.0" Then
             sVersion = "1.0"
         End If
-        stubKey.SetValue("", sVersion)
-        stubKey.Close()
+        subKey.SetValue("", sVersion)
+        subKey.Close()
         k.Close()
     End Sub
 
@@ -124,7 +124,6 @@ Public Class MSCRM2011
     End Sub
 
     Public Sub FatalHandler(ByVal sender As Object, ByVal args As UnhandledExceptionEventArgs)
-        Dim e As Exception = args.ExceptionObject
     End Sub
 
     <DispId(ComDispId.Init)> _
@@ -140,7 +139,7 @@ Public Class MSCRM2011
         Dim sOut As StreamWriter = Nothing
         Dim Att As AttributeMetadata
         Dim sDisplayName As String
-        Dim sOut2 As String
+        Dim sFieldData As String
         Dim sOutR As String
 
         Try
@@ -156,11 +155,8 @@ Public Class MSCRM2011
             sOut = New StreamWriter(ToFile, False, UTF8)
 
             For Each Att In Response.EntityMetadata.Attributes
-                Dim AttributeMetadata As AttributeMetadata = Att
-
-                sOut2 = ""
                 Dim s As New System.Text.StringBuilder()
-                Dim TypeCode As AttributeTypeCode = AttributeMetadata.AttributeType
+                Dim TypeCode As AttributeTypeCode = Att.AttributeType
 
                 Select Case TypeCode
                     Case AttributeTypeCode.Lookup
@@ -210,37 +206,35 @@ Public Class MSCRM2011
                     Case Else
                 End Select
 
-                If AttributeMetadata.DisplayName Is Nothing Then
+                If Att.DisplayName Is Nothing Then
                     sDisplayName = ""
                 Else
-                    If AttributeMetadata.DisplayName.UserLocalizedLabel Is Nothing Then
+                    If Att.DisplayName.UserLocalizedLabel Is Nothing Then
                         sDisplayName = ""
                     Else
-                        sDisplayName = AttributeMetadata.DisplayName.UserLocalizedLabel.Label.ToString()
+                        sDisplayName = Att.DisplayName.UserLocalizedLabel.Label.ToString()
                     End If
                 End If
 
-                sOut2 = s.ToString()
+                sFieldData = s.ToString()
 
                 If sDisplayName.Length > 0 Then
 
                     ' Each line is logicalname|displayname|type|create|update|read|required|extra.
                     ' Attributes without a user-localized display name are skipped.
                     sOut.WriteLine(Join( _
-                       {AttributeMetadata.LogicalName, _
-                       AttributeMetadata.DisplayName.UserLocalizedLabel.Label.ToString(), _
+                       {Att.LogicalName, _
+                       Att.DisplayName.UserLocalizedLabel.Label.ToString(), _
                        TypeCode.ToString("G"), _
-                       BoolToY(AttributeMetadata.IsValidForCreate), _
-                       BoolToY(AttributeMetadata.IsValidForUpdate), _
-                       BoolToY(AttributeMetadata.IsValidForRead), _
-                       BoolToY((AttributeMetadata.RequiredLevel.Value = AttributeRequiredLevel.SystemRequired _
-                        Or AttributeMetadata.RequiredLevel.Value = AttributeRequiredLevel.ApplicationRequired _
+                       BoolToY(Att.IsValidForCreate), _
+                       BoolToY(Att.IsValidForUpdate), _
+                       BoolToY(Att.IsValidForRead), _
+                       BoolToY((Att.RequiredLevel.Value = AttributeRequiredLevel.SystemRequired _
+                        Or Att.RequiredLevel.Value = AttributeRequiredLevel.ApplicationRequired _
                         )), _
-                       sOut2}, "|"))
+                       sFieldData}, "|"))
 
                 End If
-
-                AttributeMetadata = Nothing
             Next
 
             sOutR = "OK"
@@ -268,9 +262,6 @@ Public Class MSCRM2011
 
         Dim MetaDataRequest As New RetrieveAllEntitiesRequest
         Dim MetaDataResponse As RetrieveAllEntitiesResponse
-        Dim emd As EntityMetadata
-        Dim Request As RetrieveEntityRequest
-        Dim Response As RetrieveEntityResponse
         Dim sOut As StreamWriter = Nothing
         Dim sDisplayName As String
         Dim sOutR As String
@@ -285,9 +276,7 @@ Public Class MSCRM2011
 
             sOut = New StreamWriter(ToFile, False, UTF8)
 
-            For Each emd In MetaDataResponse.EntityMetadata
-                Dim Entity As EntityMetadata = emd
-
+            For Each Entity As EntityMetadata In MetaDataResponse.EntityMetadata
                 If Entity.DisplayName Is Nothing Then
                     sDisplayName = ""
                 Else
@@ -304,8 +293,6 @@ Public Class MSCRM2011
                     sOut.WriteLine(Join(
                         {Entity.LogicalName, sDisplayName}, "|"))
                 End If
-
-                Entity = Nothing
             Next
 
             sOutR = "OK"
@@ -549,11 +536,10 @@ Public Class MSCRM2011
 
     <DispId(ComDispId.QueryManual)> _
     Public Overrides Function QueryManual(ByVal Query As String, ByVal ToFile As String) As String
-        Dim oQuery As New FilterExpression
         Dim first As Boolean
         Dim sOut As StreamWriter = Nothing
         Dim aColumns As New List(Of String)
-        Dim fOut As FetchExpression
+        Dim Fetch As FetchExpression
         Dim item As Entity
         Dim c As String
         Dim sResult As String
@@ -562,18 +548,18 @@ Public Class MSCRM2011
         Try
 
             'Create the request and setup the values
-            fOut = New FetchExpression(Query)
+            Fetch = New FetchExpression(Query)
 
             'Create the request object
-            Dim fetchRequest1 As New RetrieveMultipleRequest
+            Dim fetchRequest As New RetrieveMultipleRequest
             'Set the properties of the request object
-            fetchRequest1.Query = fOut
+            fetchRequest.Query = Fetch
             'Execute the request
-            Dim fetchResponse1 As RetrieveMultipleResponse = CRM.Execute(fetchRequest1)
+            Dim fetchResponse As RetrieveMultipleResponse = CRM.Execute(fetchRequest)
 
             'Write each entity in the result. as comma separated values
 
-            If fetchResponse1.EntityCollection.Entities.Count = 0 Then
+            If fetchResponse.EntityCollection.Entities.Count = 0 Then
                 ' This returns without opening ToFile, so an older file at that path is left
                 ' untouched.
                 Return "NOT FOUND"
@@ -583,7 +569,7 @@ Public Class MSCRM2011
             sOut = New StreamWriter(ToFile, False, UTF8)
 
 
-            For Each item In fetchResponse1.EntityCollection.Entities
+            For Each item In fetchResponse.EntityCollection.Entities
                 first = True
                 ' Columns are collected in first-seen order across all rows. Each row writes only
                 ' the columns known when it is reached, so earlier lines can hold fewer fields
@@ -605,7 +591,7 @@ Public Class MSCRM2011
 
             ' The status is OK:<rows>:<comma-joined column names>, giving the caller the column
             ' order of the file.
-            sResult = "OK" + ":" + fetchResponse1.EntityCollection.Entities.Count.ToString + ":" + Join(aColumns.ToArray, ",")
+            sResult = "OK" + ":" + fetchResponse.EntityCollection.Entities.Count.ToString + ":" + Join(aColumns.ToArray, ",")
 
 
         Catch exThrown As Exception
@@ -867,9 +853,9 @@ Public Class MSCRM2011
     Public Overrides Function Attach(ByVal EntityType As String, ByVal EntityID As String, ByVal FileName As String, ByVal FromFile As String) As String
         Dim inFile As FileStream = Nothing
         Dim bytes As Byte()
-        Dim EntityNew As Entity
-        Dim iid As Guid
-        Dim rid As Guid
+        Dim Note As Entity
+        Dim TargetId As Guid
+        Dim NoteId As Guid
 
 
         Try
@@ -895,17 +881,17 @@ Public Class MSCRM2011
             End If
 
 
-            iid = New Guid(EntityID)
+            TargetId = New Guid(EntityID)
 
-            EntityNew = New Entity("annotation")
+            Note = New Entity("annotation")
 
-            EntityNew.Attributes("subject") = FileName
-            EntityNew.Attributes("filename") = FileName
-            EntityNew.Attributes("mimetype") = MimeType(FileName)
+            Note.Attributes("subject") = FileName
+            Note.Attributes("filename") = FileName
+            Note.Attributes("mimetype") = MimeType(FileName)
 
             ' objectid ties the note to the target record. The logical name must match the record
             ' type of EntityID.
-            EntityNew.Attributes("objectid") = New EntityReference(EntityType, iid)
+            Note.Attributes("objectid") = New EntityReference(EntityType, TargetId)
 
 
             inFile = New FileStream(FromFile, FileMode.Open, FileAccess.Read)
@@ -916,11 +902,11 @@ Public Class MSCRM2011
             inFile.Read(bytes, 0, CInt(inFile.Length))
 
             ' The note body is sent as Base64 text in documentbody.
-            EntityNew.Attributes("documentbody") = Convert.ToBase64String(bytes)
+            Note.Attributes("documentbody") = Convert.ToBase64String(bytes)
 
-            rid = CRM.Create(EntityNew)
+            NoteId = CRM.Create(Note)
 
-            Return "OK: " + rid.ToString
+            Return "OK: " + NoteId.ToString
 
         Catch exThrown As Exception
 
@@ -938,7 +924,7 @@ Public Class MSCRM2011
     Private Function AttributeToString(ByVal Att As Object) As String
         Dim sAttributeValue As String
         Dim s As String
-        Dim e As EntityReference
+        Dim ref As EntityReference
 
         If TypeOf Att Is String Then
             s = CStr(Att)
@@ -951,11 +937,11 @@ Public Class MSCRM2011
         ElseIf TypeOf Att Is OptionSetValue Then
             Return DirectCast(Att, OptionSetValue).Value.ToString
         ElseIf TypeOf Att Is EntityReference Then
-            e = DirectCast(Att, EntityReference)
+            ref = DirectCast(Att, EntityReference)
             ' This writes "logicalname guid", the same two-token form that StringToValue accepts
             ' for lookup, customer and owner fields, so a retrieved reference can be fed back into
             ' Create or Update.
-            Return e.LogicalName + " " + e.Id.ToString()
+            Return ref.LogicalName + " " + ref.Id.ToString()
         ElseIf TypeOf Att Is Money Then
             Return DirectCast(Att, Money).Value.ToString
         Else
@@ -972,16 +958,12 @@ Public Class MSCRM2011
 
     Private Function StringToValue(ByVal AttType As String, ByVal Val As String) As Object
         Dim i As Integer
-        Dim OptionSet As OptionSetValue
         Dim rFields As String()
-        Dim rFieldsX As String()
-        Dim rFieldsO As String()
-        Dim ir As String
-        Dim ref As EntityReference
-        Dim refOwner As EntityReference
-        Dim PartyListl As List(Of Entity)
+        Dim Parties As String()
+        Dim PartyFields As String()
+        Dim PartyText As String
+        Dim PartyList As List(Of Entity)
         Dim Party As Entity
-        Dim e As Guid
         Dim b As Boolean
         Dim m As Money
         Dim dec As Decimal
@@ -995,16 +977,14 @@ Public Class MSCRM2011
                 Case "picklist", "status", "state"
                     i = 0
                     If Integer.TryParse(Val, i) Then
-                        OptionSet = New OptionSetValue(i)
-                        Return OptionSet
+                        Return New OptionSetValue(i)
                     Else
                         ' A non-integer option value yields Nothing, which clears the field.
                         Return Nothing
                     End If
 
                 Case "uniqueidentifier"
-                    e = New Guid(Val)
-                    Return e
+                    Return New Guid(Val)
                 Case "customer", "lookup", "owner"
 
                     ' A value with no space becomes a reference with an empty logical name.
@@ -1014,32 +994,28 @@ Public Class MSCRM2011
                     rFields = Val.Split(" ")
 
                     If rFields.Count = 1 Then
-                        e = New Guid(Val)
-                        ref = New EntityReference("", e)
-                        Return ref
+                        Return New EntityReference("", New Guid(Val))
                     Else
-                        e = New Guid(rFields(1))
-                        refOwner = New EntityReference(rFields(0), e)
-                        Return refOwner
+                        Return New EntityReference(rFields(0), New Guid(rFields(1)))
                     End If
 
                 Case "partylist"
 
-                    PartyListl = New List(Of Entity)()
+                    PartyList = New List(Of Entity)()
                     ' The expected form is comma-separated "name guid" pairs, each sent as an
                     ' activity party whose partyid refers to the record. Any pair without a space
                     ' throws, and the catch below reports it.
-                    rFieldsX = Val.Split(",")
+                    Parties = Val.Split(",")
 
-                    For Each ir In rFieldsX
-                        rFieldsO = ir.Split(" ")
+                    For Each PartyText In Parties
+                        PartyFields = PartyText.Split(" ")
                         Party = New Entity("activityparty")
-                        Party.Attributes("partyid") = New EntityReference(rFieldsO(0), New Guid(rFieldsO(1)))
-                        PartyListl.Add(Party)
+                        Party.Attributes("partyid") = New EntityReference(PartyFields(0), New Guid(PartyFields(1)))
+                        PartyList.Add(Party)
 
                     Next
 
-                    Return New EntityCollection(PartyListl)
+                    Return New EntityCollection(PartyList)
 
                 Case "decimal"
                     ' Unparseable numbers become 0 rather than raising an error, so bad input is
@@ -1083,25 +1059,25 @@ Public Class MSCRM2011
     End Function
 
     Private Function MimeType(ByVal Filename As String) As String
-        Dim sLookFor As String = "application/octet-stream"
-        Dim sT As String
+        Dim sMimeType As String = "application/octet-stream"
+        Dim sExtension As String
         Dim rk As RegistryKey
 
         Try
-            sT = Path.GetExtension(Filename).ToLower()
+            sExtension = Path.GetExtension(Filename).ToLower()
             ' The content type is read from the file extension's "Content Type" value under
             ' HKEY_CLASSES_ROOT. Any failure keeps the default.
-            rk = Registry.ClassesRoot.OpenSubKey(sT)
+            rk = Registry.ClassesRoot.OpenSubKey(sExtension)
 
             If Not rk Is Nothing AndAlso Not rk.GetValue("Content Type") Is Nothing Then
-                sLookFor = rk.GetValue("Content Type").ToString()
+                sMimeType = rk.GetValue("Content Type").ToString()
             End If
             If Not rk Is Nothing Then rk.Close()
         Catch ex As Exception
 
         End Try
 
-        Return sLookFor
+        Return sMimeType
 
 
     End Function
